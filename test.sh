@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Builds every project, starts the SQL Server stand-in on 127.0.0.1:1433 over a fresh data folder,
+# and runs every test under Mono and Xvfb.
+set -e
+cd "$(dirname "$0")"
+dotnet build SOS.slnx
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 1433 "$(mktemp -d)" &
+trap "kill $!" EXIT
+sleep 2
+MONO_IOMAP=all xvfb-run -a -s "-screen 0 1024x768x24" dotnet test SOS.slnx --no-build -m:1
