@@ -370,7 +370,7 @@ Module ParentStartup
     ''' Requests the registration URL and returns True only on an HTTP 200 answer. The wait cursor
     ''' is restored and the response is closed on every path.
     ''' </summary>
-    Private Function DetectInternetConnection() As Boolean
+    Friend Function DetectInternetConnection() As Boolean
         Dim objRequest As System.Net.HttpWebRequest
         Dim objResponse As System.Net.HttpWebResponse = Nothing
         Dim blnNetAvailable As Boolean
