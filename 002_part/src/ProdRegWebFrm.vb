@@ -12,7 +12,7 @@ Namespace BELVONO.SOS.UI
         Public Property ProdRegLicense() As String
 
         Public Sub New()
-            Text = "Product registration"
+            Text = "Registering SOS"
             StartPosition = FormStartPosition.CenterScreen
             Controls.Add(New Label With {.Text = "Registering SOS over the internet...", .Dock = DockStyle.Fill})
         End Sub

@@ -37,7 +37,7 @@ Namespace BELVONO.SOS.UI
                 ProdRegLicense = strNumber
                 DialogResult = DialogResult.OK
             Else
-                MessageBox.Show("This registration number is not valid for product id " & ProductId & ".", "Registration number", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show("This registration number is not valid for product id " & ProductId & ".", "Registration refused", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         End Sub
 

@@ -41,7 +41,7 @@ internal static class StudentStartup
   /// Entry into the application, used for checks on startup before calling the main form and handles SOSApp disposal at termination of application
   /// </summary>
   [STAThread]
-  public static void main()
+  public static void Main()
   {
     try
     {
