@@ -1,0 +1,2 @@
+' The tests share one database and one display.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
