@@ -13,6 +13,7 @@ Public Class Dialogs
 
     Public Function Answer(ByVal caption As String, ByVal action As Action(Of Form)) As Dialogs
         mobjAnswers.Enqueue(Tuple.Create(caption, action))
+        mobjTimer.Start()
         Return Me
     End Function
 
