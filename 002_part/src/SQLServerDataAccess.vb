@@ -66,7 +66,7 @@ Namespace BELVONO.SOS.Data
         ''' <summary>
         ''' Runs the statement with its parameters, given as name and value pairs, and returns its rows.
         ''' </summary>
-        Private Function Query(ByVal sql As String, ByVal ParamArray parameters() As Object) As DataTable
+        Friend Function Query(ByVal sql As String, ByVal ParamArray parameters() As Object) As DataTable
             Dim dt As New DataTable()
             Using cn As New SqlClient.SqlConnection(ConnectionString)
                 Dim cmd As New SqlClient.SqlCommand(sql, cn)

@@ -16,16 +16,7 @@ Public Module TestDb
     End Sub
 
     Public Function Query(ByVal sql As String, ByVal ParamArray parameters() As Object) As DataTable
-        Dim dt As New DataTable()
-        Using cn As New SqlClient.SqlConnection(Configuration.ConfigurationManager.ConnectionStrings("SOS").ConnectionString)
-            Dim cmd As New SqlClient.SqlCommand(sql, cn)
-            For i As Integer = 0 To parameters.Length - 1 Step 2
-                cmd.Parameters.AddWithValue(CStr(parameters(i)), parameters(i + 1))
-            Next
-            Dim da As New SqlClient.SqlDataAdapter(cmd)
-            da.Fill(dt)
-        End Using
-        Return dt
+        Return BELVONO.SOS.Data.DataObjectFactory.GetDataAccessObject().Query(sql, parameters)
     End Function
 
     ''' <summary>

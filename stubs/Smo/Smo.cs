@@ -16,7 +16,7 @@ namespace Microsoft.SqlServer.Management.Common {
             SqlConnectionObject = new SqlConnection(sb.ConnectionString);
         }
 
-        public SqlConnection SqlConnectionObject { get; private set; }
+        internal SqlConnection SqlConnectionObject { get; private set; }
 
         public void Connect() {
             SqlConnectionObject.Open();
@@ -59,12 +59,11 @@ namespace Microsoft.SqlServer.Management.Smo {
 
     public class DatabaseCollection {
         public Database this[string name] {
-            get { return (new Database { Name = name }); }
+            get { return (new Database()); }
         }
     }
 
     public class Database {
-        public string Name { get; set; }
     }
 
     public class BackupDeviceList : List<string> {

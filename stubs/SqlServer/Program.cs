@@ -108,7 +108,7 @@ class Session(Stream stream, string dataDir) {
     void Execute(BinaryWriter w, string sql, List<(string Name, object Value)> values) {
         try {
             var target = catalog;
-            var use = Regex.Match(sql, @"^\s*USE\s+(\[(?:[^\]]|\]\])*\]|\S+?)\s*(;|$)", RegexOptions.IgnoreCase | RegexOptions.Multiline);
+            var use = Regex.Match(sql, @"\A\s*USE\s+(\[(?:[^\]]|\]\])*\]|\S+?)\s*(;|$)", RegexOptions.IgnoreCase | RegexOptions.Multiline);
             if (use.Success) {
                 catalog = target = Unquote(use.Groups[1].Value, values);
                 sql = sql.Substring(use.Length);
