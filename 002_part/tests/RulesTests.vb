@@ -80,4 +80,12 @@ Public Class RulesTests
         Assert.Null(objForm.ProdRegLicense)
     End Sub
 
+    <Fact>
+    Public Sub PublishedExceptionIsAppendedAsXmlWithItsInnerOne()
+        ExceptionXMLPublisher.Publish(New ApplicationException("outer", New InvalidOperationException("inner")))
+        Dim objLast As XElement = XElement.Parse("<log>" & IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetTempPath(), "SOSExceptions.xml")) & "</log>").Elements().Last()
+        Assert.Equal("System.ApplicationException", objLast.@type)
+        Assert.Equal("inner", objLast.<exception>.<message>.Value)
+    End Sub
+
 End Class
