@@ -54,8 +54,10 @@ namespace NsDbCa {
         public static object[] PatchSoshDb(int hwndParent,
             string server, string catalog, string user, string pwd, string version) {
 
+            ServerConnection sc = null;
+
             try {
-                ServerConnection sc = new ServerConnection(server, user, pwd);
+                sc = new ServerConnection(server, user, pwd);
                 sc.Connect();
 
                 Server svr = new Server(sc);
@@ -85,6 +87,11 @@ namespace NsDbCa {
             catch (Exception ex) {
                 string msg = NsisMethods._getExceptionInfo(ex);
                 return (new object[] { (int)-1, msg });
+            }
+            finally {
+                if (sc != null) {
+                    sc.Disconnect();
+                }
             }
 
             // On success the array holds only the status, with no message element.
@@ -151,11 +158,10 @@ namespace NsDbCa {
         private static void _backupDatabase(Server svr, string catalog) {
             Database dbCat = svr.Databases[catalog];
 
-            string tempPath = Path.GetTempPath();
             // Ticks make each backup file name distinct across runs, e.g. a catalog "App" gives
-            // App_638…bak in the temp folder.
-            string fname = string.Format("{0}_{1}.bak", catalog, DateTime.Now.Ticks.ToString(CultureInfo.InvariantCulture));
-            string bakfile = Path.Combine(tempPath, fname);
+            // App_638…bak. A name with no folder is written by the server to its own default backup
+            // folder, which it can reach wherever it runs.
+            string bakfile = string.Format("{0}_{1}.bak", catalog, DateTime.Now.Ticks.ToString(CultureInfo.InvariantCulture));
 
             Backup b = new Backup();
 

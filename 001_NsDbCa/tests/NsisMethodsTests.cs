@@ -3,7 +3,7 @@ using System.IO;
 using NsDbCa;
 using Xunit;
 
-// Runs against the SQL Server stand-in that the test command starts on 127.0.0.1.
+// Runs against the SQL Server stand-in that the test command starts on 127.0.0.1 over SQL_DATA_FOLDER.
 public class NsisMethodsTests {
     private static object[] Version(string catalog, string server = "127.0.0.1") {
         return NsisMethods.GetSoshDbVersion(0, server, catalog, "sa", "pw");
@@ -18,7 +18,7 @@ public class NsisMethodsTests {
         Assert.StartsWith("EXCEPTION: ", (string)fresh[1]);
 
         Assert.Equal(new object[] { 0 }, NsisMethods.PatchSoshDb(0, "127.0.0.1", catalog, "sa", "pw", "3.0.9"));
-        Assert.Single(Directory.GetFiles(Path.GetTempPath(), catalog + "_*.bak"));
+        Assert.Single(Directory.GetFiles(Environment.GetEnvironmentVariable("SQL_DATA_FOLDER"), catalog + "_*.bak"));
         Assert.Equal(new object[] { 0, "3.0.9" }, Version(catalog));
     }
 

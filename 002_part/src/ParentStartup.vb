@@ -62,9 +62,9 @@ Module ParentStartup
                         Case ServiceProcess.ServiceControllerStatus.Paused
                             sc.Continue()
                     End Select
-                    ' This overload has no timeout. It waits until the service reports Running, so
-                    ' startup stops here if it never does.
-                    sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running)    'hold until verified
+                    ' Waits at most 30 seconds for the service to report Running; a timeout is
+                    ' suppressed below like any other error.
+                    sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))    'hold until verified
 
                 Catch Ex As Exception
                     'suppress errors

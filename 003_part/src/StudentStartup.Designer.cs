@@ -73,7 +73,7 @@ internal static class StudentStartup
                 svcWMI.Continue();
                 break;
             }
-            svcWMI.WaitForStatus(ServiceControllerStatus.Running);
+            svcWMI.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30));
           }
           catch (Exception)
           {

@@ -22,6 +22,10 @@ namespace Microsoft.SqlServer.Management.Common {
             SqlConnectionObject.Open();
         }
 
+        public void Disconnect() {
+            SqlConnectionObject.Close();
+        }
+
         /// <summary>
         /// Splits the script on lines holding only GO and runs each batch on this one connection.
         /// </summary>

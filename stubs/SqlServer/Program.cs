@@ -116,7 +116,8 @@ class Session(Stream stream, string dataDir) {
             var backup = Regex.Match(sql, @"^\s*BACKUP\s+DATABASE\s+(\S+)\s+TO\s+DISK\s*=\s*(\S+)", RegexOptions.IgnoreCase);
             if (backup.Success) {
                 var database = Unquote(backup.Groups[1].Value, values);
-                var file = Unquote(backup.Groups[2].Value, values);
+                // A file name with no folder goes to the data folder, this server's default backup folder.
+                var file = Path.Combine(dataDir, Unquote(backup.Groups[2].Value, values));
                 File.Delete(file);
                 sql = "VACUUM INTO @file";
                 values = [("@file", file)];
