@@ -2,14 +2,13 @@ namespace NsDbCa {
     using System;
     using System.Data.SqlClient;
     using System.Globalization;
-    using System.IO;
     using System.Text;
     using Microsoft.SqlServer.Management.Common;
     using Microsoft.SqlServer.Management.Smo;
     using NsDbCa.Properties;
 
     public static class NsisMethods {
-        private const string _SQL0 = "SELECT db_version FROM application_settings";
+        private const string _SQL_SELECT_DB_VERSION = "SELECT db_version FROM application_settings";
 
         public static object[] GetSoshDbVersion(int hwndParent,
             string server, string catalog, string user, string pwd) {
@@ -28,7 +27,7 @@ namespace NsDbCa {
                 using (SqlConnection cn = new SqlConnection(sb.ConnectionString)) {
                     cn.Open();
 
-                    SqlCommand cmd = new SqlCommand(NsisMethods._SQL0, cn);
+                    SqlCommand cmd = new SqlCommand(NsisMethods._SQL_SELECT_DB_VERSION, cn);
 
                     using (SqlDataReader sdr = cmd.ExecuteReader()) {
                         // The result of Read is ignored; with no rows, GetString throws and the
@@ -86,7 +85,7 @@ namespace NsDbCa {
             }
             catch (Exception ex) {
                 string msg = NsisMethods._getExceptionInfo(ex);
-                return (new object[] { (int)-1, msg });
+                return (new object[] { -1, msg });
             }
             finally {
                 if (sc != null) {
@@ -95,7 +94,7 @@ namespace NsDbCa {
             }
 
             // On success the array holds only the status, with no message element.
-            return (new object[] { (int)0 });
+            return (new object[] { 0 });
         }
 
         /// <summary>
@@ -156,8 +155,6 @@ namespace NsDbCa {
         }
 
         private static void _backupDatabase(Server svr, string catalog) {
-            Database dbCat = svr.Databases[catalog];
-
             // Ticks make each backup file name distinct across runs, e.g. a catalog "App" gives
             // App_638…bak. A name with no folder is written by the server to its own default backup
             // folder, which it can reach wherever it runs.

@@ -53,21 +53,9 @@ namespace Microsoft.SqlServer.Management.Smo {
     public class Server {
         public Server(ServerConnection serverConnection) {
             ConnectionContext = serverConnection;
-            Databases = new DatabaseCollection();
         }
 
         public ServerConnection ConnectionContext { get; private set; }
-
-        public DatabaseCollection Databases { get; private set; }
-    }
-
-    public class DatabaseCollection {
-        public Database this[string name] {
-            get { return (new Database()); }
-        }
-    }
-
-    public class Database {
     }
 
     public class BackupDeviceList : List<string> {
