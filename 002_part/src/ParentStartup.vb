@@ -85,7 +85,7 @@ Module ParentStartup
                         objwmi.InvokeMethod("ChangeStartMode", Params)
                     End If
 
-                    Dim int As Integer = 1  'typically the sevice check triggered by VerifyConnection has already been started by the prior line of code.  This sets the iterative looping counter to 1 to avoid an extra 20 ms of delay
+                    Dim intLoopCount As Integer = 1  'typically the sevice check triggered by VerifyConnection has already been started by the prior line of code.  This sets the iterative looping counter to 1 to avoid an extra 20 ms of delay
 
                     ' These are the WMI state strings. Any other state relies on the polling loop
                     ' below to wait for the database.
@@ -99,9 +99,9 @@ Module ParentStartup
                     ' The loop stops when the database answers or the counter reaches 1000.
                     ' Starting at 1, that allows at most 999 sleeps of 20 ms, about 20 seconds. Or
                     ' is not short-circuit, so both operands are evaluated on every pass.
-                    While Not (SQLServerDataAccess.VerifyConnection(" ") Or int = 1000)
+                    While Not (SQLServerDataAccess.VerifyConnection(" ") Or intLoopCount = 1000)
                         System.Threading.Thread.Sleep(20)   'slows down the processing from the start (typically around 1/2 seconld)
-                        int = int + 1
+                        intLoopCount = intLoopCount + 1
                     End While
 
                 Catch Ex As Exception
@@ -112,7 +112,7 @@ Module ParentStartup
                 ' This last check is the one that gates startup. A failure shows the exception
                 ' text and ends without opening any window.
                 If Not SQLServerDataAccess.VerifyConnection(ConnException) Then
-                    MessageBox.Show("Cannot Establish A Valid Database Connection" & Chr(13) & Chr(10) & "Exception message: " & ConnException & Chr(13) & Chr(10) & Chr(13) & Chr(10) &
+                    MessageBox.Show("Cannot Establish A Valid Database Connection" & ControlChars.CrLf & "Exception message: " & ConnException & ControlChars.CrLf & ControlChars.CrLf &
                         "Please contact technical support", "Invalid Database Connection", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ' Exiting here, and at the other Exit Sub lines, skips the termination trace
                     ' at the end.
@@ -311,8 +311,6 @@ Module ParentStartup
                 TracePublisher.TraceLog("Startup.main: executed registration block", TraceLevel.Verbose)
 
                 ' Run the VB.NET MDI Window code...
-
-                Dim context As New ApplicationContext()
 
                 ' The path follows the process working directory, not the program folder.
                 ' Launching from elsewhere changes where the help file is looked for.
