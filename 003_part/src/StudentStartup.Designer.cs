@@ -124,11 +124,11 @@ internal static class StudentStartup
           }
 
           //verify connectivity to database
-          string sstrMessage = string.Empty;
-          if (!BELVONO.SOS.Data.SQLServerDataAccess.VerifyConnection(ref sstrMessage))
+          string strMessage = string.Empty;
+          if (!BELVONO.SOS.Data.SQLServerDataAccess.VerifyConnection(ref strMessage))
           {
             MessageBox.Show("Cannot Establish A Valid Database Connection\r\n" +
-                            "Exception message: " + sstrMessage + "\r\n\r\n" +
+                            "Exception message: " + strMessage + "\r\n\r\n" +
                             "Please contact technical support",
                             "Invalid Database Connection", MessageBoxButtons.OK, MessageBoxIcon.Hand);
             return;
@@ -192,7 +192,6 @@ internal static class StudentStartup
           BELVONO.SOS.Core.SOSApp.ShowStudentVideo = false;
 
           TracePublisher.TraceLog("Startup.main: initializing SOSApp...", TraceLevel.Verbose);
-          ApplicationContext context = new ApplicationContext();
 
           //specify help file, let the code pick it up
           BELVONO.SOS.Core.SOSApp.HelpFile = Environment.CurrentDirectory + "\\Help\\SOSStudent_Help.chm";
@@ -202,7 +201,7 @@ internal static class StudentStartup
           //Show main form
           BELVONO.SOS.UI.Home.MDIFrm oMDIFrm = new BELVONO.SOS.UI.Home.MDIFrm();
           BELVONO.SOS.Core.SOSApp.Mdi = oMDIFrm;
-          BELVONO.SOS.Core.SOSApp.Icon = ((Form)oMDIFrm).Icon;
+          BELVONO.SOS.Core.SOSApp.Icon = oMDIFrm.Icon;
           BELVONO.SOS.Core.SOSApp.Mdi.Text = BELVONO.SOS.Core.SOSApp.Brand.ShortName + " Student";
           TracePublisher.TraceLog("Startup.main: initialized SOSApp; opening student login", TraceLevel.Verbose);
           BELVONO.SOS.UI.Home.Navigation.NavigationStudentLogin();
